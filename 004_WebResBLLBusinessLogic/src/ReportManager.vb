@@ -1,0 +1,4 @@
+Imports WebRes.BO.BusinessObjects
+
+Public Class ReportManager
+End Class

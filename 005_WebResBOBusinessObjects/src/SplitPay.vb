@@ -1,0 +1,30 @@
+Public Class SplitPay
+    Public Property ReservationNumber As Integer
+    Public Property PaymentNumber As Integer
+    Public Property ApplyTo As String
+    Public Property Amount As Single
+    Public Property Status As String
+    Public Property AccountingCategory As String
+
+
+    ''' <summary>
+    ''' Builds a new list on every read, so it reflects the current property values. Some parameter
+    ''' names differ from the property names: ResNum, PayNum and AppliedTo.
+    ''' </summary>
+    Public ReadOnly Property DBParams() As WebRes.BO.DBParamList
+        Get
+            Dim SP_Params As New WebRes.BO.DBParamList
+            SP_Params.Add(New WebRes.BO.ColumnNameValuePair("ResNum", Me.ReservationNumber))
+            SP_Params.Add(New WebRes.BO.ColumnNameValuePair("PayNum", Me.PaymentNumber))
+            SP_Params.Add(New WebRes.BO.ColumnNameValuePair("AppliedTo", Me.ApplyTo))
+            SP_Params.Add(New WebRes.BO.ColumnNameValuePair("Amount", Me.Amount))
+            SP_Params.Add(New WebRes.BO.ColumnNameValuePair("Status", Me.Status))
+            SP_Params.Add(New WebRes.BO.ColumnNameValuePair("AccountingCategory", Me.AccountingCategory))
+            Return SP_Params
+        End Get
+    End Property
+
+End Class
+Public Class SplitPayList
+    Inherits List(Of SplitPay)
+End Class
