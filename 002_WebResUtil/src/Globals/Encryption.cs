@@ -25,7 +25,7 @@ namespace WebRes.Util.Globals
             Val = Strings.Trim(value);
             if (noCase) Val = Strings.LCase(Val);
             // load key value
-            LoadDelimKey(ref KeyAry);
+            Legacy.Tools.LoadDelimKey(ref KeyAry);
             // Check if the string is too long to encrypt
             if (Strings.Len(Val) > (KeyAry.GetUpperBound(0) + 1)) return "";
 
@@ -47,7 +47,7 @@ namespace WebRes.Util.Globals
             string sOut = "";
             long Num;
             // load key value
-            LoadDelimKey(ref DelimKey);
+            Legacy.Tools.LoadDelimKey(ref DelimKey);
             for (I = DelimKey.GetLowerBound(0); I <= DelimKey.GetUpperBound(0); I++)
             {
                 if (Strings.InStr(value, DelimKey[I], CompareMethod.Binary) == 0)

@@ -39,7 +39,7 @@ namespace WebRes.Util.Legacy
             return sOut;
         }
 
-        private static void LoadDelimKey(ref string[] KeyAry)
+        internal static void LoadDelimKey(ref string[] KeyAry)
         {
             KeyAry = new string[22];
             KeyAry[0] = "<DELIM_KEY_00>";
