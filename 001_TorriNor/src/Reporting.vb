@@ -290,7 +290,7 @@ Public Class Reporting
                 checkInTemplate = checkInTemplate.Replace("{VehMake}", "")
                 checkInTemplate = checkInTemplate.Replace("{VehColor}", "")
                 checkInTemplate = checkInTemplate.Replace("{VehLicense}", "")
-                checkInTemplate = checkInTemplate.Replace("{VehLicenseState}", "")
+                checkInTemplate = checkInTemplate.Replace("{VehState}", "")
             End If
 
 
@@ -1141,7 +1141,7 @@ Public Class Reporting
         ElseIf siteTypeName.ToLower = _RentalSpaceSetup.SlipLabel.ToLower Then
             Return WebRes.Util.Globals.ENUMS.SiteType.BoatSlip
         ElseIf siteTypeName.ToLower = _RentalSpaceSetup.StorageLabel.ToLower Then
-            Return WebRes.Util.Globals.ENUMS.SiteType.Storage
+            Return WebRes.Util.Globals.ENUMS.SiteType.StorageUnit
         ElseIf siteTypeName.ToLower = _RentalSpaceSetup.BedLabel.ToLower Then
             Return WebRes.Util.Globals.ENUMS.SiteType.Bed
         Else
@@ -1155,7 +1155,7 @@ Public Class Reporting
                 Case "room"
                     Return WebRes.Util.Globals.ENUMS.SiteType.Room
                 Case "storage unit"
-                    Return WebRes.Util.Globals.ENUMS.SiteType.Storage
+                    Return WebRes.Util.Globals.ENUMS.SiteType.StorageUnit
                 Case "bed"
                     Return WebRes.Util.Globals.ENUMS.SiteType.Bed
                 ' An unrecognised name is treated as a campsite.
@@ -1186,7 +1186,7 @@ Public Class Reporting
                 Return slipLabel
             Case WebRes.Util.Globals.ENUMS.SiteType.Room
                 Return roomLabel
-            Case WebRes.Util.Globals.ENUMS.SiteType.Storage
+            Case WebRes.Util.Globals.ENUMS.SiteType.StorageUnit
                 Return storageLabel
             Case WebRes.Util.Globals.ENUMS.SiteType.Bed
                 Return bedLabel

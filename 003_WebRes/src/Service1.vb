@@ -1077,7 +1077,7 @@ Public Class Service1
             If isAvailable Then
                 DebugLogging("Collecting rate information")
                 stayLength = DateDiff(DateInterval.Day, onlineRes.CheckInDate, onlineRes.CheckOutDate)
-                onlineRes.ChargeRate = Globals.ENUMS.ChargeRate.day
+                onlineRes.ChargeRate = Globals.ENUMS.ChargeRate.Daily
                 If stayLength > 6 And systemSetup.WeeklyRates = 1 Then onlineRes.ChargeRate = Globals.ENUMS.ChargeRate.weekly
                 lastPoint = "2"
                 DebugLogging("Getting Costs")
@@ -1125,7 +1125,7 @@ Public Class Service1
                         costdetail &= "</Rate>"
                         resTotalAmount += cost.DayCost
                         If siteRateCount = 0 Then
-                            If onlineRes.ChargeRate = Globals.ENUMS.ChargeRate.day Then
+                            If onlineRes.ChargeRate = Globals.ENUMS.ChargeRate.Daily Then
                                 baseCosts = cost.SiteCost
                             ElseIf onlineRes.ChargeRate = Globals.ENUMS.ChargeRate.weekly Then
                                 baseCosts = cost.SiteCost / 7
@@ -1167,7 +1167,7 @@ Public Class Service1
                 costdetail &= "</Rate>"
                 Dim amountMethod As Integer = systemSetup.RTWebResAmountMethod
                 Dim amount As Single = systemSetup.RTWebResAmount
-                Dim rates As RateRuleList = RateRulesManager.GetRateRules()
+                Dim rates As RuleList = RateRulesManager.GetRateRules()
                 Dim calcAmount As Single
                 Dim lengthMultiplier As Integer
                 If rates IsNot Nothing Then
@@ -1698,17 +1698,17 @@ ErrorHandler:
             Case "ResDetails"
                 Return GetReservationDetails(request.ResNum, ManagementTools.IsAuthorized(request.CWConnectID))
             Case "GuestReservations"
-                Return GetGuestList(request.Email, Globals.ENUMS.ReservationSearch.current, False)
+                Return GetGuestList(request.Email, Globals.ENUMS.ReservationSearch.CheckedOutDate, False)
             Case "GuestReservationsByDate"
                 Try
-                    Return GetGuestList(request.Email, CDate(request.StartDate), CDate(request.EndDate), Globals.ENUMS.ReservationSearch.all, False)
+                    Return GetGuestList(request.Email, CDate(request.StartDate), CDate(request.EndDate), Globals.ENUMS.ReservationSearch.ChekedInDate, False)
                 Catch ex As Exception
                     DebugLogging("GuestReservationByDate Fail: " & ex.Message)
                     Return "Bad Request: " & value
                 End Try
             Case "GuestReservationsByDateCheckOut"
                 Try
-                    Return GetGuestList(request.Email, CDate(request.StartDate), CDate(request.EndDate), Globals.ENUMS.ReservationSearch.current, False)
+                    Return GetGuestList(request.Email, CDate(request.StartDate), CDate(request.EndDate), Globals.ENUMS.ReservationSearch.CheckedOutDate, False)
                 Catch ex As Exception
                     DebugLogging("GuestReservationByDateCheckOut Fail: " & ex.Message)
                     Return "Bad Request: " & value

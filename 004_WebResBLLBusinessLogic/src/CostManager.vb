@@ -2096,7 +2096,7 @@ Public Class CostManager
         Dim ID As Integer
         reservation.RentalSpace = SiteManager.GetSite(reservation.RentalSpace.SiteNumber, reservation.RentalSpace.SiteType)
         dateRange = Format(reservation.CheckInDate, "MM/yy") & " - " & Format(reservation.CheckOutDate, "MM/yy")
-        annualCost = SiteManager.GetChargeRate(ChargeRate.Annual, reservation.RentalSpace.Number, reservation.RentalSpace.SiteType, 0)
+        annualCost = SiteManager.GetChargeRate(ChargeRate.Annual, reservation.RentalSpace.SiteNumber, reservation.RentalSpace.SiteType, 0)
         With currentCostObject
             .ReservationNumber = reservation.ReservationNumber
             .ID = 1

@@ -7,18 +7,18 @@ Imports WebRes.DB.Gateway
 ''' </summary>
 Public Class RateRulesManager
 
-    Shared Function GetRateRulesByType(ruleType As String) As RateRuleList
+    Shared Function GetRateRulesByType(ruleType As String) As RuleList
         Return RateRulesDB.GetItemsByType(ruleType)
     End Function
-    Shared Function GetRateRulesActionContains(Action As String) As RateRuleList
+    Shared Function GetRateRulesActionContains(Action As String) As RuleList
         Return RateRulesDB.GetItemsActionContains(Action)
     End Function
-    Shared Function GetRateRules() As RateRuleList
+    Shared Function GetRateRules() As RuleList
 
         Return RateRulesDB.GetItems
     End Function
 
-    Shared Function GetRateRuleByID(ID As String) As RateRule
+    Shared Function GetRateRuleByID(ID As String) As Rule
         Return RateRulesDB.GetItemByID(ID)
     End Function
 

@@ -316,7 +316,7 @@ Public Class WebReservationManager
             applyToStr &= "Camping, "
             sp.AccountingCategory = ta.AccountingCategory
             sp.Status = "Applied"
-            SplitPayManger.SaveSplitPay(sp)
+            SplitPayManager.SaveSplitPay(sp)
         Else
             ta = AccountingManager.GetItemByCWCategory(reservation.RentalSpace.SiteType)
             sp.ApplyTo = reservation.RentalSpace.SiteType
@@ -324,7 +324,7 @@ Public Class WebReservationManager
             applyToStr &= reservation.RentalSpace.SiteType & ", "
             sp.AccountingCategory = ta.AccountingCategory
             sp.Status = "Applied"
-            SplitPayManger.SaveSplitPay(sp)
+            SplitPayManager.SaveSplitPay(sp)
         End If
 
         If reservation.NoTax <> -1 Then
@@ -338,7 +338,7 @@ Public Class WebReservationManager
                 applyToStr &= "Tax1, "
                 sp.AccountingCategory = ta.AccountingCategory
                 sp.Status = "Applied"
-                SplitPayManger.SaveSplitPay(sp)
+                SplitPayManager.SaveSplitPay(sp)
             End If
             If reservation.RentalSpace.Tax2 = 1 Then
                 sp = New SplitPay
@@ -350,7 +350,7 @@ Public Class WebReservationManager
                 applyToStr &= "Tax2, "
                 sp.AccountingCategory = ta.AccountingCategory
                 sp.Status = "Applied"
-                SplitPayManger.SaveSplitPay(sp)
+                SplitPayManager.SaveSplitPay(sp)
             End If
             If reservation.RentalSpace.Tax3 = 1 Then
                 sp = New SplitPay
@@ -362,7 +362,7 @@ Public Class WebReservationManager
                 applyToStr &= "Tax3, "
                 sp.AccountingCategory = ta.AccountingCategory
                 sp.Status = "Applied"
-                SplitPayManger.SaveSplitPay(sp)
+                SplitPayManager.SaveSplitPay(sp)
             End If
         End If
 
@@ -377,7 +377,7 @@ Public Class WebReservationManager
             sp.Status = "Applied"
             sp.ApplyTo = "Misc. Additional"
             applyToStr &= "Misc. Additional"
-            SplitPayManger.SaveSplitPay(sp)
+            SplitPayManager.SaveSplitPay(sp)
         End If
         If Not String.IsNullOrEmpty(applyToStr) Then
             ' TrimEnd strips any trailing commas and spaces, not just the final ", ".
@@ -436,7 +436,7 @@ Public Class WebReservationManager
                     End If
                     sp.AccountingCategory = ta.AccountingCategory
                     sp.Status = "Applied"
-                    SplitPayManger.SaveSplitPay(sp)
+                    SplitPayManager.SaveSplitPay(sp)
                 Next
             End If
             ' The string is trimmed before the debit row is added, so Misc. Additional never
@@ -460,7 +460,7 @@ Public Class WebReservationManager
                 sp.AccountingCategory = ta.AccountingCategory
                 sp.Status = "Applied"
                 sp.ApplyTo = "Misc. Additional"
-                SplitPayManger.SaveSplitPay(sp)
+                SplitPayManager.SaveSplitPay(sp)
             End If
 
             Return True

@@ -7,7 +7,7 @@ Public Class Employee
     Property RowID As Integer = -1
     Property Name As String
     Property AccessCode As String
-    Property AccessLevel As ENUMS.UserAccess = ENUMS.UserAccess.Offline
+    Property AccessLevel As ENUMS.UserAccess = ENUMS.UserAccess.NoAccess
 
     Public ReadOnly Property DBParams As DBParamList
         Get

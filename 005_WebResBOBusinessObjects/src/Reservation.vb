@@ -11,7 +11,7 @@ Imports System.Runtime.Serialization.Formatters.Binary
     Implements ICloneable
 
     Private _DateMade As Date = Date.MinValue
-    Public Property DateMade() As Date
+    Public Shadows Property DateMade() As Date
         Get
             Return _DateMade
         End Get
@@ -55,69 +55,69 @@ Imports System.Runtime.Serialization.Formatters.Binary
         End Get
     End Property
 
-    Public ReadOnly Property DBParams As WebRes.BO.BusinessObjects.DBParamList
+    Public Shadows ReadOnly Property DBParams As WebRes.BO.BusinessObjects.DBParamList
         Get
             Dim list As New DBParamList
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("ResNum", Me.ReservationNumber))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("WebOrderNumber", Me.WebReservationNumber))
+            list.Add(New ColumnNameValuePair("ResNum", Me.ReservationNumber))
+            list.Add(New ColumnNameValuePair("WebOrderNumber", Me.WebReservationNumber))
             ' RentalSpace and Guest must be set before reading DBParams, or this throws
             ' NullReferenceException.
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("SiteNum", Me.RentalSpace.SiteNumber))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("GroupResNum", Me.GroupReservationNumber))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("GroupNum", Me.GroupNumber))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("GroupResNumTot", Me.GroupCount))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("GroupName", Me.GroupName))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("GuestID", Me.Guest.GuestID))
+            list.Add(New ColumnNameValuePair("SiteNum", Me.RentalSpace.SiteNumber))
+            list.Add(New ColumnNameValuePair("GroupResNum", Me.GroupReservationNumber))
+            list.Add(New ColumnNameValuePair("GroupNum", Me.GroupNumber))
+            list.Add(New ColumnNameValuePair("GroupResNumTot", Me.GroupCount))
+            list.Add(New ColumnNameValuePair("GroupName", Me.GroupName))
+            list.Add(New ColumnNameValuePair("GuestID", Me.Guest.GuestID))
             ' Only the day part of each date is sent; the time of day is dropped.
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("CheckIn", Me.CheckInDate.Date))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("CheckOut", Me.CheckOutDate.Date))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("DateMade", Me.DateMade.Date))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("Adults", Me.Adults))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("Children", Me.Children))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("FreeChildren", Me.FreeChildren))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("Pets", Me.Pets))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("ChargeRate", Me.ChargeRate))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("ChargeSeason", Me.ChargeSeason))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("RateCode", Me.RateCode))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("RequestedSite", Me.RequestedSite))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("AttentionRequired", Me.AttentionRequired))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("Maintenance", Me.Maintenance))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("Employee", Me.EmployeeName))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("ResType", Me.RentalSpace.SiteType))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("NoTax", Me.NoTax))
+            list.Add(New ColumnNameValuePair("CheckIn", Me.CheckInDate.Date))
+            list.Add(New ColumnNameValuePair("CheckOut", Me.CheckOutDate.Date))
+            list.Add(New ColumnNameValuePair("DateMade", Me.DateMade.Date))
+            list.Add(New ColumnNameValuePair("Adults", Me.Adults))
+            list.Add(New ColumnNameValuePair("Children", Me.Children))
+            list.Add(New ColumnNameValuePair("FreeChildren", Me.FreeChildren))
+            list.Add(New ColumnNameValuePair("Pets", Me.Pets))
+            list.Add(New ColumnNameValuePair("ChargeRate", Me.ChargeRate))
+            list.Add(New ColumnNameValuePair("ChargeSeason", Me.ChargeSeason))
+            list.Add(New ColumnNameValuePair("RateCode", Me.RateCode))
+            list.Add(New ColumnNameValuePair("RequestedSite", Me.RequestedSite))
+            list.Add(New ColumnNameValuePair("AttentionRequired", Me.AttentionRequired))
+            list.Add(New ColumnNameValuePair("Maintenance", Me.Maintenance))
+            list.Add(New ColumnNameValuePair("Employee", Me.EmployeeName))
+            list.Add(New ColumnNameValuePair("ResType", Me.RentalSpace.SiteType))
+            list.Add(New ColumnNameValuePair("NoTax", Me.NoTax))
             ' The constructor sets "", but if a caller sets Nothing the Status column is left
             ' out.
             If Me.ReservationStatus IsNot Nothing Then
-                list.Add(New Util.DatabaseStuff.ColumnNameValuePair("Status", Me.ReservationStatus))
+                list.Add(New ColumnNameValuePair("Status", Me.ReservationStatus))
             End If
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("ConfLetNotes", Me.ConfirmationLetterNotes))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("DepLetNotes", Me.DepositLetterNotes))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("ThankLetNotes", Me.ThankYouLetterNotes))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("CancelNotes", Me.CancelationNotes))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("DepositAmountRequested", Me.DepositAmountRequested))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("ConfLetterPrinted", Me.ConfirmationLetterPrinted))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("GCID", Me.GCID))
+            list.Add(New ColumnNameValuePair("ConfLetNotes", Me.ConfirmationLetterNotes))
+            list.Add(New ColumnNameValuePair("DepLetNotes", Me.DepositLetterNotes))
+            list.Add(New ColumnNameValuePair("ThankLetNotes", Me.ThankYouLetterNotes))
+            list.Add(New ColumnNameValuePair("CancelNotes", Me.CancelationNotes))
+            list.Add(New ColumnNameValuePair("DepositAmountRequested", Me.DepositAmountRequested))
+            list.Add(New ColumnNameValuePair("ConfLetterPrinted", Me.ConfirmationLetterPrinted))
+            list.Add(New ColumnNameValuePair("GCID", Me.GCID))
             ' An unset Date equals Date.MinValue, so a never-set sale date sends no column at
             ' all. Set dates go as OLE Automation day counts, e.g. 2000-01-01 becomes 36526.
             If Me.SaleDate <> Nothing Then
-                list.Add(New Util.DatabaseStuff.ColumnNameValuePair("SaleDate", Me.SaleDate.ToOADate))
+                list.Add(New ColumnNameValuePair("SaleDate", Me.SaleDate.ToOADate))
             End If
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("Balance", Me.Balance))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("No6thFree", Me.No6thFree))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("No7thFree", Me.No7thFree))
+            list.Add(New ColumnNameValuePair("Balance", Me.Balance))
+            list.Add(New ColumnNameValuePair("No6thFree", Me.No6thFree))
+            list.Add(New ColumnNameValuePair("No7thFree", Me.No7thFree))
             If Me.WebTransDate <> Nothing Then
-                list.Add(New Util.DatabaseStuff.ColumnNameValuePair("WebTransDate", Me.WebTransDate.ToOADate))
+                list.Add(New ColumnNameValuePair("WebTransDate", Me.WebTransDate.ToOADate))
             End If
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("ChargeEntireStay", Me.ChargeEntireStay))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("LockRates", Me.LockRates))
-            list.Add(New Util.DatabaseStuff.ColumnNameValuePair("Tow", Me.Tow))
+            list.Add(New ColumnNameValuePair("ChargeEntireStay", Me.ChargeEntireStay))
+            list.Add(New ColumnNameValuePair("LockRates", Me.LockRates))
+            list.Add(New ColumnNameValuePair("Tow", Me.Tow))
             ' Only the value 1 is written; any other value sends no column.
             If Me.ReminderSent = 1 Then
-                list.Add(New Util.DatabaseStuff.ColumnNameValuePair("ReminderSent", Me.ReminderSent))
+                list.Add(New ColumnNameValuePair("ReminderSent", Me.ReminderSent))
             End If
             ' Matches IsSegmented: the master number is sent only for a segmented booking.
             If Me.MasterResNumber > 0 Then
-                list.Add(New WebRes.Util.DatabaseStuff.ColumnNameValuePair("MasterResNum", Me.MasterResNumber))
+                list.Add(New ColumnNameValuePair("MasterResNum", Me.MasterResNumber))
             End If
 
             Return list
@@ -128,7 +128,7 @@ Imports System.Runtime.Serialization.Formatters.Binary
     ''' Deep copy via a serialize and deserialize round trip: the copy gets its own Vehicles,
     ''' RigInfo and other referenced objects, so editing it never changes the source.
     ''' </summary>
-    Public Function Clone() As Object Implements ICloneable.Clone
+    Public Shadows Function Clone() As Object Implements ICloneable.Clone
         Dim ms As New MemoryStream
         Dim BF As New BinaryFormatter
         Try

@@ -11,15 +11,15 @@ Public Class SplitPay
     ''' Builds a new list on every read, so it reflects the current property values. Some parameter
     ''' names differ from the property names: ResNum, PayNum and AppliedTo.
     ''' </summary>
-    Public ReadOnly Property DBParams() As WebRes.BO.DBParamList
+    Public ReadOnly Property DBParams() As DBParamList
         Get
-            Dim SP_Params As New WebRes.BO.DBParamList
-            SP_Params.Add(New WebRes.BO.ColumnNameValuePair("ResNum", Me.ReservationNumber))
-            SP_Params.Add(New WebRes.BO.ColumnNameValuePair("PayNum", Me.PaymentNumber))
-            SP_Params.Add(New WebRes.BO.ColumnNameValuePair("AppliedTo", Me.ApplyTo))
-            SP_Params.Add(New WebRes.BO.ColumnNameValuePair("Amount", Me.Amount))
-            SP_Params.Add(New WebRes.BO.ColumnNameValuePair("Status", Me.Status))
-            SP_Params.Add(New WebRes.BO.ColumnNameValuePair("AccountingCategory", Me.AccountingCategory))
+            Dim SP_Params As New DBParamList
+            SP_Params.Add(New ColumnNameValuePair("ResNum", Me.ReservationNumber))
+            SP_Params.Add(New ColumnNameValuePair("PayNum", Me.PaymentNumber))
+            SP_Params.Add(New ColumnNameValuePair("AppliedTo", Me.ApplyTo))
+            SP_Params.Add(New ColumnNameValuePair("Amount", Me.Amount))
+            SP_Params.Add(New ColumnNameValuePair("Status", Me.Status))
+            SP_Params.Add(New ColumnNameValuePair("AccountingCategory", Me.AccountingCategory))
             Return SP_Params
         End Get
     End Property

@@ -12,11 +12,11 @@ Public Class StayHistory
     End Property
 
     Public Property SpaceID As String
-    Public ReadOnly Property DBParams As BO.DBParamList
+    Public ReadOnly Property DBParams As DBParamList
         Get
             ' Parameter names are database column names, not property names (ResNum, CheckIn,
             ' CheckOut, SiteNum).
-            Return New BO.DBParamList From {
+            Return New DBParamList From {
                 New ColumnNameValuePair("GuestID", GuestID),
                 New ColumnNameValuePair("ResNum", ReservationNumber),
                 New ColumnNameValuePair("CheckIn", CheckInDate),

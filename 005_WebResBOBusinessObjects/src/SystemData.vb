@@ -23,15 +23,15 @@ Public Class SystemData
     ''' ScriptIgnore keeps DBParams out of JavaScriptSerializer output.
     ''' </summary>
     <System.Web.Script.Serialization.ScriptIgnore()>
-    Public ReadOnly Property DBParams As WebRes.BO.DBParamList
+    Public ReadOnly Property DBParams As DBParamList
         Get
-            Dim SP_Params As New BO.DBParamList
+            Dim SP_Params As New DBParamList
 
-            SP_Params.Add(New BO.ColumnNameValuePair("ID", Me.ID))
-            SP_Params.Add(New BO.ColumnNameValuePair("DateModified", Me.DateModified))
-            SP_Params.Add(New BO.ColumnNameValuePair("Section", Me.Section))
-            SP_Params.Add(New BO.ColumnNameValuePair("Data", Me.Data))
-            SP_Params.Add(New BO.ColumnNameValuePair("BigData", Me.BigData))
+            SP_Params.Add(New ColumnNameValuePair("ID", Me.ID))
+            SP_Params.Add(New ColumnNameValuePair("DateModified", Me.DateModified))
+            SP_Params.Add(New ColumnNameValuePair("Section", Me.Section))
+            SP_Params.Add(New ColumnNameValuePair("Data", Me.Data))
+            SP_Params.Add(New ColumnNameValuePair("BigData", Me.BigData))
             Return SP_Params
         End Get
 

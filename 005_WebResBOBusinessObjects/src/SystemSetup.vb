@@ -168,6 +168,10 @@ Public Class SystemSetup
     Public Property PPRLastCounted As Date?
     Public Property PPRStartDate As Date?
     Public Property WeeklyAmps As Integer
+    ''' <summary>
+    ''' 1 limits site searches to sites with the requested amps.
+    ''' </summary>
+    Public Property UseAmpFilter As Integer
     Public Property DynamicPricing As Boolean
 #End Region
 

@@ -11,11 +11,11 @@ Public Class Vehicle
     Public Property State As String
     Public Property GuestID As Integer
     Public Property ShowInProfile As Boolean
-    Public ReadOnly Property DBParams As BO.DBParamList
+    Public ReadOnly Property DBParams As DBParamList
         Get
             ' Names follow the database columns: ID goes as RowID, MakeModel as Make and License
             ' as LicPlate. A new list is built on every read.
-            Return New BO.DBParamList From {
+            Return New DBParamList From {
                 New ColumnNameValuePair("RowID", ID),
                 New ColumnNameValuePair("ResNum", ReservationNumber),
                 New ColumnNameValuePair("Year", Year),

@@ -183,6 +183,21 @@ Public Class DatabaseDB
         Return retVal
     End Function
 
+    ''' <summary>
+    ''' The column of the last row read as a Single; 0 when there is no row or the value is NULL
+    ''' (a Sum over no rows).
+    ''' </summary>
+    Public Function GetNumberValue(ByVal qry As String, ByVal columnToRetrieve As String) As Single
+        Dim DataAccess As New DataAccess
+        Dim retVal As Single
+        Using dr As DbDataReader = DataAccess.GetReader(qry)
+            Do While (dr.Read())
+                retVal = GetDbSingle(dr, columnToRetrieve)
+            Loop
+        End Using
+        Return retVal
+    End Function
+
     Public Function GetSingleDateValue(ByVal qry As String, ByVal columnToRetrieve As String) As Date
         Dim DataAccess As New DataAccess
         Dim retVal As Date

@@ -1,5 +1,4 @@
 Imports WebRes.BO.BusinessObjects
-Imports WebRes.Util.ListHelpers
 Imports System.Data.Common
 Imports WebRes.DB.Database
 

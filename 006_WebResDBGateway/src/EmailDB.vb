@@ -1,7 +1,6 @@
 Imports WebRes.BO.BusinessObjects
 Imports WebRes.DB.Database
 Imports System.Data.Common
-Imports WebRes.Util.ListHelpers
 
 Public Class EmailDB
     Inherits BaseDB

@@ -1,6 +1,5 @@
 Imports WebRes.BO.BusinessObjects
 Imports WebRes.Util.Globals
-Imports WebRes.Util.ListHelpers
 Imports System.Data.Common
 Imports WebRes.DB.Database
 

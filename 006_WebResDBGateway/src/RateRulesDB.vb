@@ -6,10 +6,10 @@ Public Class RateRulesDB
 
     Private Shared _db As New DataAccess
 
-    Public Shared Function GetItemsActionContains(action As String) As RateRuleList
+    Public Shared Function GetItemsActionContains(action As String) As RuleList
         Dim dr As IDataReader = Nothing
-        Dim b As RateRule = Nothing
-        Dim list As New RateRuleList
+        Dim b As Rule = Nothing
+        Dim list As New RuleList
         Try
             ' Single quotes are doubled so the text stays inside the SQL literal, and '*' on each
             ' side lets it match anywhere in Action.
@@ -29,10 +29,10 @@ Public Class RateRulesDB
     End Function
 
 
-    Public Shared Function GetItemsByType(ruleType As String) As RateRuleList
+    Public Shared Function GetItemsByType(ruleType As String) As RuleList
         Dim dr As IDataReader = Nothing
-        Dim b As RateRule = Nothing
-        Dim list As New RateRuleList
+        Dim b As Rule = Nothing
+        Dim list As New RuleList
         Try
             dr = _db.GetReader("SELECT * FROM RulesTbl WHERE RuleType = '" & Replace(ruleType, "'", "''") & "'")
             While dr.Read()
@@ -48,10 +48,10 @@ Public Class RateRulesDB
         Return list
     End Function
 
-    Public Shared Function GetItems() As RateRuleList
+    Public Shared Function GetItems() As RuleList
         Dim dr As IDataReader = Nothing
-        Dim b As RateRule = Nothing
-        Dim list As New RateRuleList
+        Dim b As Rule = Nothing
+        Dim list As New RuleList
         Try
             dr = _db.GetReader("SELECT * FROM RulesTbl")
             While dr.Read()
@@ -67,9 +67,9 @@ Public Class RateRulesDB
     End Function
 
 
-    Public Shared Function GetItemByID(ID As String) As RateRule
+    Public Shared Function GetItemByID(ID As String) As Rule
         Dim dr As IDataReader = Nothing
-        Dim rl As RateRule = Nothing
+        Dim rl As Rule = Nothing
         Try
             dr = _db.GetReader("SELECT * FROM RulesTbl WHERE GUID = '" & Replace(ID, "'", "''") & "'")
             ' Returns Nothing when no row matches. If several rows share the GUID, the last row
@@ -86,9 +86,9 @@ Public Class RateRulesDB
 
     End Function
 
-    Private Shared Function FillRatePeriodObject(DataRecord As IDataRecord) As RateRule
+    Private Shared Function FillRatePeriodObject(DataRecord As IDataRecord) As Rule
 
-        Dim rl As New RateRule
+        Dim rl As New Rule
 
         rl.ID = GetDbString(DataRecord, "GUID")
         rl.Name = GetDbString(DataRecord, "RuleName")

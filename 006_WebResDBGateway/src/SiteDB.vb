@@ -324,7 +324,7 @@ Public Class SiteDB
 		SiteObj.SiteAccess = GetDbInt(DataRecord, "SiteAccess")
 		SiteObj.AccessTypes = GetDbString(DataRecord, "AccessTypes")
 		SiteObj.Amenities = GetDbString(DataRecord, "Amenities")
-		SiteObj.SiteAccess = GetDbInt(DataRecord, "BedRooms")
+		SiteObj.BedRooms = GetDbInt(DataRecord, "BedRooms")
 		SiteObj.Baths = GetDbInt(DataRecord, "Baths")
 		SiteObj.TotalRooms = GetDbInt(DataRecord, "TotalRooms")
 

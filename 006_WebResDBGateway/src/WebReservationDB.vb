@@ -96,7 +96,7 @@ Public Class WebReservationDB
         Dim retReservationList As GuestReservationList = Nothing
 
         Dim dateSearch As String
-        If reservationSearch = ENUMS.ReservationSearch.CheckIn Then
+        If reservationSearch = ENUMS.ReservationSearch.ChekedInDate Then
             ' An unset DateTime equals Nothing (DateTime.MinValue). So the inclusive range is used
             ' only when both dates are given; otherwise the search runs from today with no upper
             ' bound. ToShortDateString writes each date in the current culture's short date format
@@ -107,7 +107,7 @@ Public Class WebReservationDB
                 dateSearch = "(CheckIn >= #" & Now.Date.ToShortDateString & "#) AND (Status <> 'Cancelled' Or Status is Null)"
             End If
 
-        ElseIf reservationSearch = ENUMS.ReservationSearch.CheckOut Then
+        ElseIf reservationSearch = ENUMS.ReservationSearch.CheckedOutDate Then
             If searchStartDate > Nothing And searchEndDate > Nothing Then
                 dateSearch = "(CheckOut >= #" & searchStartDate.ToShortDateString & "# AND CheckOut <= #" & searchEndDate.ToShortDateString & "#) AND (Status <> 'Cancelled' Or Status is Null)"
             Else

@@ -26,6 +26,12 @@ Public Class UtilToolsTests
     End Sub
 
     <Fact>
+    Public Sub CWCategoryNamesAreTheStoredCategoryTexts()
+        Assert.Equal("ChargeItem", Tools.CWCategoryToName(ENUMS.CWCategory.ChargeItem))
+        Assert.Equal("ReservationFee", Tools.CWCategoryToName(ENUMS.CWCategory.ReservationFee))
+    End Sub
+
+    <Fact>
     Public Sub CIDInstallUsesItsOwnRegistryNode()
         Constants.isCIDInstall = True
         Constants.CustomerID = "42"

@@ -13,7 +13,10 @@ namespace WebRes.Util.Globals
             TestSuccess = 2,
             TestFail = 3,
             Standard = 4,
-            Test = 5
+            Test = 5,
+            NewOnline = 6,
+            ExchangeRes = 7,
+            ExchangeWO = 8
         }
 
         public enum StayType
@@ -88,7 +91,8 @@ namespace WebRes.Util.Globals
         public enum CWCategory
         {
             ChargeItem,
-            Discount
+            Discount,
+            ReservationFee
         }
     }
 }

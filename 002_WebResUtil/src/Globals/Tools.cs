@@ -199,6 +199,12 @@ namespace WebRes.Util.Globals
                     return "Standard";
                 case ENUMS.ResType.Test:
                     return "Test";
+                case ENUMS.ResType.NewOnline:
+                    return "New Online";
+                case ENUMS.ResType.ExchangeRes:
+                    return "Exchange Res";
+                case ENUMS.ResType.ExchangeWO:
+                    return "Exchange WO";
                 default:
                     return "";
             }
@@ -250,6 +256,12 @@ namespace WebRes.Util.Globals
                     return ENUMS.ResType.StandardSuccess;
                 case "standard - fail":
                     return ENUMS.ResType.StandardFail;
+                case "new online":
+                    return ENUMS.ResType.NewOnline;
+                case "exchange res":
+                    return ENUMS.ResType.ExchangeRes;
+                case "exchange wo":
+                    return ENUMS.ResType.ExchangeWO;
                 default:
                     return ENUMS.ResType.Standard;
             }
@@ -263,6 +275,8 @@ namespace WebRes.Util.Globals
                     return "ChargeItem";
                 case ENUMS.CWCategory.Discount:
                     return "Discount";
+                case ENUMS.CWCategory.ReservationFee:
+                    return "ReservationFee";
             }
 
             return "";

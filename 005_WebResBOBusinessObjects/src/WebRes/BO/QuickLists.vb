@@ -123,7 +123,7 @@ Public Class QuickLists
         sqlCmd = "SELECT a.checkin, a.sitenum as Site, a.resnum, a.groupname, " & _
             "b.lastname, b.firstname, b.city, b.state FROM ReservTBL a " & _
             "Inner Join GuestHistoryTbl b On a.GuestID = b.GuestID " & _
-            "WHERE status = 'Checked In' AND ChargeRate = " & ResRate.Daily & "" & typeClause
+            "WHERE status = 'Checked In' AND ChargeRate = " & Util.Globals.ENUMS.ChargeRate.Daily & "" & typeClause
         ' Unlike "All Current Guests", the rate lists test only status and ChargeRate and have no
         ' date range.
         Me.Add(New QuickList("Current Daily Guests", reservationListColumnList, sqlCmd))
@@ -132,28 +132,28 @@ Public Class QuickLists
         sqlCmd = "SELECT a.checkin, a.sitenum as Site, a.resnum, a.groupname, " & _
             "b.lastname, b.firstname, b.city, b.state FROM ReservTBL a " & _
             "Inner Join GuestHistoryTbl b On a.GuestID = b.GuestID " & _
-            "WHERE status = 'Checked In' AND ChargeRate = " & ResRate.Weekly & "" & typeClause
+            "WHERE status = 'Checked In' AND ChargeRate = " & Util.Globals.ENUMS.ChargeRate.Weekly & "" & typeClause
         Me.Add(New QuickList("Current Weekly Guests", reservationListColumnList, sqlCmd))
 
         'Third, get a list of current monthly guests
         sqlCmd = "SELECT a.checkin, a.sitenum as Site, a.resnum, a.groupname, " & _
             "b.lastname, b.firstname, b.city, b.state FROM ReservTBL a " & _
             "Inner Join GuestHistoryTbl b On a.GuestID = b.GuestID " & _
-            "WHERE status = 'Checked In' AND ChargeRate = " & ResRate.Monthly & "" & typeClause
+            "WHERE status = 'Checked In' AND ChargeRate = " & Util.Globals.ENUMS.ChargeRate.Monthly & "" & typeClause
         Me.Add(New QuickList("Current Monthly Guests", reservationListColumnList, sqlCmd))
 
         'Fourth, get a list of current seasonal guests
         sqlCmd = "SELECT a.checkin, a.sitenum as Site, a.resnum, a.groupname, " & _
             "b.lastname, b.firstname, b.city, b.state FROM ReservTBL a " & _
             "Inner Join GuestHistoryTbl b On a.GuestID = b.GuestID " & _
-            "WHERE status = 'Checked In' AND ChargeRate = " & ResRate.Seasonal & "" & typeClause
+            "WHERE status = 'Checked In' AND ChargeRate = " & Util.Globals.ENUMS.ChargeRate.Seasonal & "" & typeClause
         Me.Add(New QuickList("Current Seasonal Guests", reservationListColumnList, sqlCmd))
 
         'Fourth, get a list of current annual guests
         sqlCmd = "SELECT a.checkin, a.sitenum as Site, a.resnum, a.groupname, " & _
             "b.lastname, b.firstname, b.city, b.state FROM ReservTBL a " & _
             "Inner Join GuestHistoryTbl b On a.GuestID = b.GuestID " & _
-            "WHERE status = 'Checked In' AND ChargeRate = " & ResRate.Annual & "" & typeClause
+            "WHERE status = 'Checked In' AND ChargeRate = " & Util.Globals.ENUMS.ChargeRate.Annual & "" & typeClause
         Me.Add(New QuickList("Current Annual Guests", reservationListColumnList, sqlCmd))
 
         'Sixth, get a list of all current group reservations used to consolidate multiple checkins
@@ -229,7 +229,7 @@ Public Class QuickLists
             "Max(GuestHistoryTbl.State) AS State, Max(GuestHistoryTbl.GuestLists) AS GuestLists " & _
             "FROM MonthlyStatementsTbl INNER JOIN (ReservTbl a INNER JOIN GuestHistoryTbl ON a.GuestID = GuestHistoryTbl.GuestID) " & _
             "ON MonthlyStatementsTbl.ResNum = a.ResNum " & _
-            "Where (a.Status = 'Checked In') AND a.ChargeRate<>" & ResRate.Seasonal & _
+            "Where (a.Status = 'Checked In') AND a.ChargeRate<>" & Util.Globals.ENUMS.ChargeRate.Seasonal & _
             typeClause & " GROUP BY MonthlyStatementsTbl.ResNum " & _
             "ORDER BY MAX(monthlystatementstbl.nextstatementdate)) as SubQuery WHERE StatementDate <= #" & Date.Today.ToShortDateString & "#"
         Else
