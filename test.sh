@@ -3,6 +3,8 @@
 set -e
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
+# The tests write the database path into the registry: a private one for this run.
+export MONO_REGISTRY_PATH="${MONO_REGISTRY_PATH:-$(mktemp -d)}"
 dotnet build WebRes.slnx -nologo -v q
 RUNNER=$(ls -d ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 set +e

@@ -1234,7 +1234,7 @@ Public Class Service1
         Else
 
             BusinessLogic.CostManager.ValidateRatePeriods(criteria.StartDate, criteria.EndDate, criteria.SpaceType)
-            ds = BusinessLogic.ProcedureManager.SUCRSAvailability(criteria, FilterForAmps)
+            ds = If(FilterForAmps, BusinessLogic.ProcedureManager.SUCRSAvailabilityUI(criteria), BusinessLogic.ProcedureManager.SUCRSAvailability(criteria))
         End If
 
         Return ds

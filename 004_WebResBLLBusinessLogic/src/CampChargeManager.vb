@@ -45,6 +45,7 @@ Public Class CampChargeManager
             charge.DisplayLineID = charges.Count + 1
 
             If String.IsNullOrEmpty(cost.DateRange) AndAlso dayCount = 0 Then
+                charge.ChargeDate = checkIn.Date
                 For Each t As Tax In taxes
                     If t.Name = cost.LastCode Then
                         charge.RateCode = t.ID

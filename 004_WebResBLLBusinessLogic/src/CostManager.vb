@@ -313,7 +313,7 @@ Public Class CostManager
         Return True
     End Function
 
-    Private Shared Function ApplyRules(ByRef sitecost As Single, ByRef targetReservation As Reservation, ByVal EvalDate As Date, ByVal rulesList As RuleList, ByVal RatePeriod As RatePeriod, ByVal Staylength As Integer, ByVal TotalPeople As Integer, ByVal rateType As String, ByVal DayOfStay As Integer) As Boolean
+    Private Shared Function ApplyRules(ByRef sitecost As Single, ByRef targetReservation As WebReservation, ByVal EvalDate As Date, ByVal rulesList As RuleList, ByVal RatePeriod As RatePeriod, ByVal Staylength As Integer, ByVal TotalPeople As Integer, ByVal rateType As String, ByVal DayOfStay As Integer) As Boolean
 
         Return ApplyRules(sitecost, targetReservation, EvalDate, rulesList, RatePeriod, Staylength, TotalPeople, rateType, DayOfStay, False)
     End Function
@@ -510,7 +510,7 @@ Public Class CostManager
     ''' skipped. A key that is not recognised leaves the flag as it was. Matching actions change
     ''' sitecost, or the adders on targetReservation.RentalSpace, in rule-list order.
     ''' </summary>
-    Private Shared Function ApplyRules(ByRef sitecost As Single, ByRef targetReservation As Reservation, ByVal EvalDate As Date, _
+    Private Shared Function ApplyRules(ByRef sitecost As Single, ByRef targetReservation As WebReservation, ByVal EvalDate As Date, _
                                        ByVal rulesList As RuleList, ByVal RatePeriod As RatePeriod, ByVal Staylength As Integer, _
                                        ByVal TotalPeople As Integer, ByVal rateType As String, ByVal DayOfStay As Integer, ByVal isDiscountCheck As Boolean) As Boolean
 

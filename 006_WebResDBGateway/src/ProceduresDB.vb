@@ -67,12 +67,13 @@ Public Class ProceduresDB
     End Function
 
     ''' <summary>
-    ''' The empty grid: the cabin layout for cabins, the campsite layout for every other type.
-    ''' byUnitType adds the Available column of the per unit type grid.
+    ''' The empty grid: the cabin layout for the park's cabin type (its RentalSpaceSetup label),
+    ''' the campsite layout for every other type. byUnitType adds the Available column of the per
+    ''' unit type grid.
     ''' </summary>
     Public Shared Function BuildAvailabilityGridDataTable(ByVal spaceType As String, ByVal byUnitType As Boolean) As DataTable
         Dim ds As New DataTable("Availability")
-        If String.Equals(spaceType, "Cabin", StringComparison.OrdinalIgnoreCase) Then
+        If String.Equals(spaceType, RentalSpaceSetupDB.GetItem().CabinLabel, StringComparison.OrdinalIgnoreCase) Then
             For Each col As String In {"Cabin", "Type", "Location"}
                 ds.Columns.Add(col, GetType(String))
             Next

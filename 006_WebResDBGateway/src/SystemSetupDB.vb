@@ -191,6 +191,7 @@ Public Class SystemSetupDB
         item.PPRLastCounted = GetDbDate(DataRecord, "PPRLastCounted")
         item.PPRStartDate = GetDbDate(DataRecord, "PPRStartDate")
         item.WeeklyAmps = GetDbInt(DataRecord, "WeeklyAmps")
+        item.UseAmpFilter = GetDbInt(DataRecord, "UseAmpFilter")
         item.SoftwareKey = GetDbString(DataRecord, "SWKey")
         ' The schema version must be read before the columns below, which exist only in later
         ' schemas.

@@ -1,7 +1,7 @@
 ' Stand-in for the Microsoft Jet 4.0 OLE DB engine (MS Access .mdb files): this part rewrites the
 ' Jet SQL that the program sends into SQLite SQL. Only the forms found in the program are covered:
-' #date# literals, TOP n, Delete * From, True/False, & concatenation, ? parameters and Sum over
-' whole numbers (a Double in Jet). Everything else passes through unchanged.
+' #date# literals, TOP n, Delete * From, True/False, & concatenation, ? parameters, IsNull(), Now
+' without parentheses and Sum over whole numbers (a Double in Jet). Everything else passes through unchanged.
 
 ''' <summary>
 ''' The result of translating one Jet statement: the SQLite text, the column each ? is compared
@@ -218,6 +218,15 @@ Public Module JetSql
                     ' Jet's True is -1.
                     If t(i).IsWord("true") Then t(i) = New Token(TokenKind.Number, "-1")
                     If t(i).IsWord("false") Then t(i) = New Token(TokenKind.Number, "0")
+                    ' Now written without parentheses (Update WebResSetup SET ServiceTag = Now).
+                    If t(i).IsWord("now") AndAlso Not (NextIndex(t, i) < t.Count AndAlso t(NextIndex(t, i)).IsSym("(")) AndAlso
+                       Not (i > 0 AndAlso t(i - 1).IsSym(".")) Then
+                        t(i) = New Token(TokenKind.Word, "Now()")
+                    End If
+                    ' IsNull is an operator word in SQLite; the function goes by another name there.
+                    If t(i).IsWord("isnull") AndAlso NextIndex(t, i) < t.Count AndAlso t(NextIndex(t, i)).IsSym("(") Then
+                        t(i) = New Token(TokenKind.Word, "JetIsNull")
+                    End If
                 Case TokenKind.Symbol
                     If t(i).Text = "&" Then t(i) = New Token(TokenKind.Symbol, "||")
             End Select

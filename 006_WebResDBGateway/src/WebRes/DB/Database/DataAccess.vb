@@ -224,7 +224,7 @@ Public Class DataAccess
         End If
 
 
-        _Factory = OleDbFactory.Instance
+        _Factory = DbProviderFactories.GetFactory("System.Data.OleDb")
         _Connection = _Factory.CreateConnection
         _Connection.ConnectionString = _ConnectionString
 
