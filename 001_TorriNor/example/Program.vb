@@ -10,6 +10,8 @@ Module Program
             Console.Error.WriteLine("Usage: ReportExample Confirmation|GroupConfirmation|FullPageCheckInReceipt|Cancellation|ThankYouLetter ReservationNumber [CID]")
             Return 1
         End If
+        ' Under Mono, puts the Jet stand-in named in App.config back ahead of Mono's own OleDb.
+        JetSqlite.JetSqliteFactory.Register()
         Dim report As New TorriNor.Reporting()
         If args.Length > 2 Then report.CID = CInt(args(2))
         Dim reportType As TorriNor.Reporting.ReportType = [Enum].Parse(GetType(TorriNor.Reporting.ReportType), args(0), True)

@@ -275,7 +275,7 @@ Public Class Reporting
 
             If Not reservation.Vehicles Is Nothing Then
                 ' Only the first vehicle of the reservation is printed.
-                If Not reservation.Vehicles(0) Is Nothing Then
+                If Not reservation.Vehicles.FirstOrDefault Is Nothing Then
                     checkInTemplate = checkInTemplate.Replace("{VehMake}", HtmlText((CStr(reservation.Vehicles(0).Year) & " " & reservation.Vehicles(0).MakeModel).Trim))
                     checkInTemplate = checkInTemplate.Replace("{VehColor}", HtmlText(reservation.Vehicles(0).Color))
                     checkInTemplate = checkInTemplate.Replace("{VehLicense}", HtmlText(reservation.Vehicles(0).License))
@@ -290,7 +290,7 @@ Public Class Reporting
                 checkInTemplate = checkInTemplate.Replace("{VehMake}", "")
                 checkInTemplate = checkInTemplate.Replace("{VehColor}", "")
                 checkInTemplate = checkInTemplate.Replace("{VehLicense}", "")
-                checkInTemplate = checkInTemplate.Replace("{VehState}", "")
+                checkInTemplate = checkInTemplate.Replace("{VehLicenseState}", "")
             End If
 
 

@@ -16,10 +16,6 @@ Public Class BusinessLogicTests
         dbPath = TestDatabase.Create()
     End Sub
 
-    Private Shared Sub Insert(table As String, ParamArray pairs() As Object)
-        CostManagerTests.Insert(table, pairs)
-    End Sub
-
     <Fact>
     Public Sub CampChargesFollowTheCostRowsAndMakeTheBalance()
         Call New DataAccess().ExecuteNonQuery("SystemTbl", DataAccess.ExecuteType.Update,
@@ -39,7 +35,7 @@ Public Class BusinessLogicTests
         Assert.Equal(10.0F, charges(1).ExtraAdultCharge)
 
         CampChargeManager.Save(charges)
-        Insert("DebitsTbl", "ResNum", 7, "SubTotal", 5)
+        Insert("DebitsTbl", "ResNum", 7, "SubTotal", 5, "Total", 5)
         Assert.Equal(450.2, CampChargeManager.GetReservationBalance(7), 2)
         Assert.Equal(25.2, CampChargeManager.GetChargesByReservation(7).TotalTaxes, 2)
         Assert.Empty(CampChargeManager.GetChargesByReservation(8))
@@ -132,6 +128,14 @@ Public Class BusinessLogicTests
 
         Dim found As ResSearchResult = Assert.Single(SearchManager.GetReservations("a.SiteNum = 'A1'"))
         Assert.Equal({"10", "Lee", "Fifth Wheel", "07/01/2030"}, {CStr(found.ReservationNumber), found.LastName, found.Rig, found.CheckInDate.ToString("MM/dd/yyyy")})
+    End Sub
+
+    <Fact>
+    Public Sub SplitPayShareIsStoredForItsReservation()
+        Assert.True(SplitPayManger.SaveSplitPay(New SplitPay With {.ReservationNumber = 7, .PaymentNumber = 1, .ApplyTo = "Tax1", .Amount = 8, .Status = "Applied", .AccountingCategory = "4100"}))
+
+        Dim share As SplitPay = Assert.Single(SplitPayManager.GetItemsByReservation(7))
+        Assert.Equal({"Tax1", "4100", "8"}, {share.ApplyTo, share.AccountingCategory, CStr(share.Amount)})
     End Sub
 
     <Fact>

@@ -20,14 +20,6 @@ Public Class CostManagerTests
         Insert("TaxTbl", "EffectivityDate", #1/1/2020#, "Tax1", 6, "Tax2", 0, "Tax3", 0)
     End Sub
 
-    Friend Shared Sub Insert(table As String, ParamArray pairs() As Object)
-        Dim list As New DBParamList
-        For i As Integer = 0 To pairs.Length - 1 Step 2
-            list.Add(New ColumnNameValuePair(CStr(pairs(i)), pairs(i + 1)))
-        Next
-        Call New DataAccess().ExecuteNonQuery(table, DataAccess.ExecuteType.Create, list, "")
-    End Sub
-
     Private Shared Sub AddPeriod(id As Integer, start As Date, [end] As Date, daily As Single, weekly As Single, Optional seventhFree As Boolean = False)
         Insert("RatePeriods", "RPID", id, "Name", "P" & id, "Start", start, "End", [end], "ResType", "Campsite", "RateType", "Standard", "6thFree", False, "7thFree", seventhFree)
         Insert("Rates", "SiteNum", "A1", "SiteType", "Campsite", "RPID", id, "Daily", daily, "Weekly", weekly)

@@ -13,15 +13,6 @@ Public Class GatewayTests
         TestDatabase.Create()
     End Sub
 
-    Private Shared Sub Insert(table As String, ParamArray pairs() As Object)
-        Dim list As New DBParamList
-        For i As Integer = 0 To pairs.Length - 1 Step 2
-            list.Add(New ColumnNameValuePair(CStr(pairs(i)), pairs(i + 1)))
-        Next
-        Dim db As New DataAccess
-        db.ExecuteNonQuery(table, DataAccess.ExecuteType.Create, list, "")
-    End Sub
-
     <Fact>
     Public Sub CampingUnitIsStoredAndLinkedToOneReservation()
         Dim oldUnit As New CampingUnit With {.GuestID = 7, .UnitType = "Tent"}

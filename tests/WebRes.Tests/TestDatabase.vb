@@ -17,4 +17,13 @@ Public Module TestDatabase
         Return dbPath
     End Function
 
+    ''' <summary>Adds one row: column names and values in pairs.</summary>
+    Public Sub Insert(table As String, ParamArray pairs() As Object)
+        Dim list As New WebRes.BO.BusinessObjects.DBParamList
+        For i As Integer = 0 To pairs.Length - 1 Step 2
+            list.Add(New WebRes.BO.BusinessObjects.ColumnNameValuePair(CStr(pairs(i)), pairs(i + 1)))
+        Next
+        Call New WebRes.DB.Database.DataAccess().ExecuteNonQuery(table, WebRes.DB.Database.DataAccess.ExecuteType.Create, list, "")
+    End Sub
+
 End Module
