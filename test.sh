@@ -7,6 +7,10 @@ export MONO_IOMAP=all
 export MONO_REGISTRY_PATH="${MONO_REGISTRY_PATH:-$(mktemp -d)}"
 dotnet build WebRes.slnx -nologo -v q
 RUNNER=$(ls -d ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
+# Mail goes to a real SMTP server on this machine (Debian's python3-aiosmtpd) while the tests run.
+/usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:2525 >/dev/null 2>&1 &
+SMTP_PID=$!
+trap 'kill $SMTP_PID 2>/dev/null' EXIT
 set +e
 mono "$RUNNER" tests/WebRes.Tests/bin/Debug/net48/WebRes.Tests.dll -noshadow -parallel none | tee /tmp/webres-tests.log
 rc=${PIPESTATUS[0]}

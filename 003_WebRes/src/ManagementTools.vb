@@ -110,6 +110,7 @@ Module ManagementTools
             "Sincerely," & Environment.NewLine & Environment.NewLine & GetCampgroundEmailFooter()
 
             email.ToAddress = res.Guest.Email
+            resp.Status = "Success"
             If Not SendEmail(email, errMsg, True) Then
                 resp.Status = "Failure, email send failure"
                 DebugLogging("Email Failure: " & errMsg)
@@ -118,7 +119,6 @@ Module ManagementTools
             res.ConfirmationLetterPrinted = True
             ReservationManager.SaveReservation(res, False)
             ResLogManager.saveItem(New ResLog(res.ReservationNumber, "Confirmation sent via CWConnect", 0, res.Balance, request.Employee))
-            resp.Status = "Success"
             Try
                 System.Windows.Forms.Application.DoEvents()
                 System.IO.File.Delete(attachment)
@@ -298,14 +298,15 @@ Module ManagementTools
         Dim resList As GuestReservationList
         Dim Truncated As Boolean
         Dim error1 As String
+        Dim values As New DBParamList
         Dim errFlag As Boolean = False
         If IsAuthorized(request.CWConnectID) Then
             Dim where As String = GetQuickListWhereClause(request.ListType)
             If String.IsNullOrEmpty(where) Then
-                where = BuildResSearchWhereClause(request, Truncated, error1)
+                where = BuildResSearchWhereClause(request, Truncated, error1, values)
             End If
             If Not String.IsNullOrEmpty(where) Then
-                resList = WebReservationManager.GetReservationList(where, request.ListType = "GuestsDueOut")
+                resList = WebReservationManager.GetReservationList(where, request.ListType = "GuestsDueOut", values)
             Else
                 Return "Missing parameters"
             End If

@@ -32,7 +32,6 @@ Public Class Service1
     Private webResTimerInterval As Integer = 4000
     Private availabilityTimerInterval As Integer = 5000
     Private availTimerErrors, webResTimerErrors As Integer
-    Private debugLog As Boolean
     Private InternetWorks As Boolean = True
     Private SiteWorks As Boolean = True
     Private WebIP As String
@@ -45,8 +44,8 @@ Public Class Service1
     Private petCharges As Boolean
     Private Const INTERNET_DOWN As DateTime = #1/1/1990#
     Private Const SITE_DOWN As DateTime = #1/1/1991#
-    Private Const WEB_REQUEST_URL_START As String = "https://online.reshost.example/CWFTP"
-    Private Const WEB_REQUEST_CONNECT_URL_START As String = "https://online.reshost.example/Connect/Dashboard"
+    Private ReadOnly WEB_REQUEST_URL_START As String = Utilities.WebHostURL("https://online.reshost.example/CWFTP")
+    Private ReadOnly WEB_REQUEST_CONNECT_URL_START As String = Utilities.WebHostURL("https://online.reshost.example/Connect/Dashboard")
     Private Const WEB_AVAIL_RESPONSE_FILE As String = "webavail"
     Private processingSearchRequest As Boolean
     Private processingReservations As Boolean
@@ -97,7 +96,7 @@ Public Class Service1
     End Sub
 
     Private Sub InstallIDSetup()
-        Dim configFilePath As String = Path.Combine(Application.StartupPath, "webres.cfg")
+        Dim configFilePath As String = Path.Combine(My.Application.Info.DirectoryPath, "webres.cfg")
         Try
             If File.Exists(configFilePath) Then
                 Dim tmp As String
@@ -146,6 +145,7 @@ Public Class Service1
         Try
             listener.StopListening()
             sheppardTimer.Stop()
+            requestQueue.CompleteAdding()
         Catch ex As Exception
             LogException(ex.Message)
         End Try
@@ -633,9 +633,7 @@ Public Class Service1
             Dim copyLog As String = Path.Combine(dbinfo.DirectoryName, "errorLog" & nowdate & ".txt")
             If File.Exists(copyLog) Then Exit Sub
             File.Copy(exportLog, copyLog)
-            Application.DoEvents()
             Thread.Sleep(2000)
-            Application.DoEvents()
             File.Delete(exportLog)
         Catch
         End Try
@@ -2043,6 +2041,7 @@ ErrorHandler:
                     vehichle.ReservationNumber = CType(booking, WebReservation).ReservationNumber
                     If Not vehfound Then
                         vehichle.GuestID = CType(booking, WebReservation).Guest.GuestID
+                        vehichle.MakeModel = request.VehMake & " " & request.VehModel
                         vehichle.Color = If(String.IsNullOrEmpty(request.VehColor), "", request.VehColor)
                         vehichle.License = If(String.IsNullOrEmpty(request.VehLic), "", request.VehLic)
                         vehichle.State = If(String.IsNullOrEmpty(request.VehState), "", request.VehState)

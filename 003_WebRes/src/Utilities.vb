@@ -17,16 +17,25 @@ Public Module Utilities
     Public OnlineBackupEnabled As Boolean
     Public OpsDataPostRunning As Boolean
     Public BackupRunning As Boolean
+    Public debugLog As Boolean
 
     Private ReadOnly logLock As New Object
     Private ReadOnly httpClient As New Http.HttpClient With {.Timeout = TimeSpan.FromSeconds(30)}
 
     ''' <summary>
-    ''' The web host's address for the key hand-over and the reservation count; registry value
-    ''' WebRequestURL under HKLM_Node, defaulting to the host the service names.
+    ''' The url on the web host named by the registry value WebRequestURL under HKLM_Node (scheme and
+    ''' host, e.g. http://127.0.0.1:8080), defaulting to the host the url names.
+    ''' </summary>
+    Public Function WebHostURL(ByVal url As String) As String
+        Dim address As New Uri(url)
+        Return Globals.Tools.GetHKLMRegistryValue(Globals.Constants.HKLM_Node, "WebRequestURL", address.GetLeftPart(UriPartial.Authority)).TrimEnd("/"c) & address.AbsolutePath
+    End Function
+
+    ''' <summary>
+    ''' The web host's address for the key hand-over and the reservation count.
     ''' </summary>
     Private Function WebRequestURLStart() As String
-        Return Globals.Tools.GetHKLMRegistryValue(Globals.Constants.HKLM_Node, "WebRequestURL", "https://online.reshost.example/CWFTP")
+        Return WebHostURL("https://online.reshost.example/CWFTP")
     End Function
 
 #End Region
@@ -48,10 +57,10 @@ Public Module Utilities
     End Sub
 
     ''' <summary>
-    ''' Written to errorLog.txt only while the registry value DebugLogging is 1.
+    ''' Written to errorLog.txt only while debugLog is set (start argument 1 or 2) or the registry value DebugLogging is 1.
     ''' </summary>
     Public Sub DebugLogging(ByVal message As String)
-        If Globals.Tools.GetHKLMRegistryValue(Globals.Constants.HKLM_Node, "DebugLogging", "0") = "1" Then LogException(message)
+        If debugLog OrElse Globals.Tools.GetHKLMRegistryValue(Globals.Constants.HKLM_Node, "DebugLogging", "0") = "1" Then LogException(message)
     End Sub
 
     ''' <summary>
@@ -414,30 +423,30 @@ Public Module Utilities
 
 #Region "Management"
 
-    Private Function SqlText(ByVal value As String) As String
-        Return "'" & value.Replace("'", "''") & "'"
-    End Function
-
-    Private Function SqlDate(ByVal value As Date) As String
-        Return "#" & value.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture) & "#"
+    ''' <summary>
+    ''' Adds the value to the list and returns the ? that stands for it in the SQL text.
+    ''' </summary>
+    Private Function SqlValue(ByVal values As DBParamList, ByVal name As String, ByVal value As Object) As String
+        values.Add(New ColumnNameValuePair(name, value))
+        Return "?"
     End Function
 
     ''' <summary>
-    ''' WHERE clause on ReservTbl for a MgmtReservations search. The values are escaped into the
-    ''' text because the gateway takes the clause as text. Searches without a reservation number or
+    ''' WHERE clause on ReservTbl for a MgmtReservations search, with a ? for each value; the
+    ''' values go into values in the same order. Searches without a reservation number or
     ''' dates are marked truncated (the caller keeps the first 20, newest first).
     ''' </summary>
-    Public Function BuildResSearchWhereClause(ByVal request As AppWebRequest, ByRef truncated As Boolean, ByRef errorMessage As String) As String
+    Public Function BuildResSearchWhereClause(ByVal request As AppWebRequest, ByRef truncated As Boolean, ByRef errorMessage As String, ByRef values As DBParamList) As String
         Dim conditions As New List(Of String)
         Dim guestConditions As New List(Of String)
         Dim dated As Boolean
-        If request.ResNum.HasValue Then conditions.Add("ResNum = " & request.ResNum.Value)
-        If Not String.IsNullOrEmpty(request.SiteNum) Then conditions.Add("SiteNum = " & SqlText(request.SiteNum))
-        If Not String.IsNullOrEmpty(request.SiteType) Then conditions.Add("ResType = " & SqlText(request.SiteType))
-        If Not String.IsNullOrEmpty(request.GroupName) Then conditions.Add("GroupName Like " & SqlText("%" & request.GroupName & "%"))
-        If Not String.IsNullOrEmpty(request.LastName) Then guestConditions.Add("LastName Like " & SqlText(request.LastName & "%"))
-        If Not String.IsNullOrEmpty(request.FirstName) Then guestConditions.Add("FirstName Like " & SqlText(request.FirstName & "%"))
-        If Not String.IsNullOrEmpty(request.Email) Then guestConditions.Add("Email = " & SqlText(request.Email))
+        If request.ResNum.HasValue Then conditions.Add("ResNum = " & SqlValue(values, "ResNum", request.ResNum.Value))
+        If Not String.IsNullOrEmpty(request.SiteNum) Then conditions.Add("SiteNum = " & SqlValue(values, "SiteNum", request.SiteNum))
+        If Not String.IsNullOrEmpty(request.SiteType) Then conditions.Add("ResType = " & SqlValue(values, "ResType", request.SiteType))
+        If Not String.IsNullOrEmpty(request.GroupName) Then conditions.Add("GroupName Like " & SqlValue(values, "GroupName", "%" & request.GroupName & "%"))
+        If Not String.IsNullOrEmpty(request.LastName) Then guestConditions.Add("LastName Like " & SqlValue(values, "LastName", request.LastName & "%"))
+        If Not String.IsNullOrEmpty(request.FirstName) Then guestConditions.Add("FirstName Like " & SqlValue(values, "FirstName", request.FirstName & "%"))
+        If Not String.IsNullOrEmpty(request.Email) Then guestConditions.Add("Email = " & SqlValue(values, "Email", request.Email))
         If guestConditions.Count > 0 Then conditions.Add("GuestID IN (Select GuestID FROM GuestHistoryTbl WHERE " & String.Join(" AND ", guestConditions) & ")")
         For Each d In {New With {.Value = request.CheckIn, .Condition = "CheckIn = "}, New With {.Value = request.CheckOut, .Condition = "CheckOut = "},
                        New With {.Value = request.StartDate, .Condition = "CheckOut >= "}, New With {.Value = request.EndDate, .Condition = "CheckIn <= "}}
@@ -446,7 +455,7 @@ Public Module Utilities
                     errorMessage = "Invalid date: " & d.Value
                     Return ""
                 End If
-                conditions.Add(d.Condition & SqlDate(CDate(d.Value)))
+                conditions.Add(d.Condition & SqlValue(values, "Date", CDate(d.Value)))
                 dated = True
             End If
         Next

@@ -52,10 +52,8 @@ Public Class VehicleManager
     End Sub
 
     Public Shared Sub AddVehicle(ByVal vehicle As Vehicle)
+        ' VehicleDB.Add links the vehicle to its reservation itself.
         DB.Gateway.VehicleDB.Add(vehicle)
-        If vehicle.ReservationNumber > 0 Then
-            DB.Gateway.VehicleDB.LinkVehicle(vehicle)
-        End If
     End Sub
 
     Public Shared Sub DeleteVehicle(ByVal vehicleID As Integer)

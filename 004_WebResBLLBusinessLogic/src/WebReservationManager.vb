@@ -9,8 +9,8 @@ Public Class WebReservationManager
     ''' Gets the reservations.
     ''' </summary>
     ''' <returns>ReservationList.</returns>
-    Public Shared Function GetReservationList(ByVal whereClause As String, ByVal fullQuery As Boolean) As GuestReservationList
-        Return GetItems(whereClause, fullQuery)
+    Public Shared Function GetReservationList(ByVal whereClause As String, ByVal fullQuery As Boolean, Optional ByVal values As DBParamList = Nothing) As GuestReservationList
+        Return GetItems(whereClause, fullQuery, values)
     End Function
     Public Shared Function GetReservationsForGuestByDate(ByVal GuestID As Integer, ByVal searchStartDate As Date, ByVal searchEndDate As Date, ByVal reservationSearch As ReservationSearch, ByVal includeNotes As Boolean) As GuestReservationList
         Return GetGuestReservationList(GuestID, searchStartDate, searchEndDate, reservationSearch, includeNotes)
@@ -56,9 +56,10 @@ Public Class WebReservationManager
         Try
             Dim gid As Integer = -1
             If r.Guest IsNot Nothing Then
-                ' A GuestID of -2 is the value this class gives to open group slots, so such a
-                ' guest is treated as no guest and replaced below.
-                If r.Guest.GuestID = -2 Then
+                ' A negative GuestID (a hold -1 or -3, or -2, the value this class gives to open
+                ' group slots) has no guest row, so such a guest is treated as no guest and
+                ' replaced below.
+                If r.Guest.GuestID < 0 Then
                     r.Guest = Nothing
                 End If
             End If

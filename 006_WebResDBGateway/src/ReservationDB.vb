@@ -96,14 +96,14 @@ Public Class ReservationDB
     End Function
 
     ''' <summary>
-    ''' Updates the ReservTbl row keyed on ResNum. The notes row is saved through
-    ''' ReservationNotesDB.
+    ''' Updates the ReservTbl row and its notes row, both keyed on ResNum, in one transaction.
     ''' </summary>
     Public Shared Function SaveItem(ByVal reservation As Reservation) As Boolean
         Dim dataAccess As New DataAccess
         Try
             dataAccess.BeginTransaction()
             dataAccess.ExecuteNonQuery("ReservTbl", DataAccess.ExecuteType.Update, reservation.DBParams, "ResNum", False)
+            dataAccess.ExecuteNonQuery("ResNotesTbl", DataAccess.ExecuteType.Update, reservation.Notes.DBParams, "ResNum", False)
             dataAccess.CommitTransaction()
             Return True
         Catch ex As Exception
@@ -307,6 +307,7 @@ Public Class ReservationDB
         retObject.LockRates = GetDbInt(DataRecord, "LockRates")
         retObject.Tow = GetDbString(DataRecord, "Tow")
         retObject.ReminderSent = GetDbInt(DataRecord, "ReminderSent")
+        If Not IsDBNull(DataRecord("GuestConfirmDT")) Then retObject.GuestConfirmDT = GetDbDate(DataRecord, "GuestConfirmDT")
         Return retObject
     End Function
 

@@ -10,7 +10,7 @@ Imports WebRes.Util.Globals
 Public Class WebReservationDB
     Inherits BaseDB
 
-    Public Shared Function GetItems(whereClause As String, fullQuery As Boolean) As GuestReservationList
+    Public Shared Function GetItems(whereClause As String, fullQuery As Boolean, Optional values As DBParamList = Nothing) As GuestReservationList
         Dim retList As New GuestReservationList
         Dim dataAccess As New DataAccess
         ' An empty or null clause returns an empty list, not Nothing, and runs no query.
@@ -21,7 +21,7 @@ Public Class WebReservationDB
         ' columns FillGuestReservationObject reads, such as ResNum, GuestID, CheckIn, CheckOut and
         ' Balance. Otherwise the clause is appended after "SELECT * FROM ReservTbl ".
         If fullQuery = True Then querStr = whereClause
-        Using dbReader = dataAccess.GetReader(querStr)
+        Using dbReader = dataAccess.GetReader(querStr, values)
             While dbReader.Read
                 retList.Add(FillGuestReservationObject(dbReader))
             End While

@@ -79,9 +79,23 @@ Public Class JetCommand
                     Dim conn As JetConnection = _connection
                     closeAction = Sub() conn.Close()
                 End If
-                Return New JetDataReader(r, statement, closeAction)
+                Return New JetDataReader(r, statement, CurrencySums(statement), closeAction)
             End Using
         End Using
+    End Function
+
+    ''' <summary>The result columns that are Sum(column) of a Currency column.</summary>
+    Private Function CurrencySums(statement As JetStatement) As HashSet(Of Integer)
+        Dim sums As New HashSet(Of Integer)
+        For i As Integer = 0 To statement.SumColumns.Count - 1
+            If statement.SumColumns(i) Is Nothing Then Continue For
+            For Each table As String In statement.Aliases.Keys
+                Dim declared As String = Nothing
+                If _connection.ColumnTypes(table).TryGetValue(statement.SumColumns(i), declared) AndAlso
+                   JetDataReader.TypeOfDeclared(declared) = "Decimal" Then sums.Add(i)
+            Next
+        Next
+        Return sums
     End Function
 
     Private Function BuildCommand(ByRef statement As JetStatement) As SqliteCommand

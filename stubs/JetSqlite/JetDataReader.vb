@@ -1,6 +1,7 @@
 ' Stand-in for the Jet 4.0 OLE DB provider's data reader. It hands back values with the types Jet
 ' gives them: Long (Int32) numbers, Currency (Decimal), Double, Single, Date (DateTime, stored as
-' JetSql.DateFormat text) and Yes/No (Boolean), taken from the columns' declared types. Where two
+' JetSql.DateFormat text) and Yes/No (Boolean), taken from the columns' declared types; a Sum of a
+' Currency column is Currency and computed dates are Dates. Where two
 ' columns of a SELECT * share a name, Jet names them "alias.Column"; so does this reader.
 
 Public Class JetDataReader
@@ -31,7 +32,10 @@ Public Class JetDataReader
         Return "String"
     End Function
 
-    Friend Sub New(reader As SqliteDataReader, statement As JetStatement, closeAction As Action)
+    Private ReadOnly _currencySums As HashSet(Of Integer)
+
+    Friend Sub New(reader As SqliteDataReader, statement As JetStatement, currencySums As HashSet(Of Integer), closeAction As Action)
+        _currencySums = currencySums
         _closeAction = closeAction
         _recordsAffected = reader.RecordsAffected
         Dim n As Integer = reader.FieldCount
@@ -117,6 +121,7 @@ Public Class JetDataReader
 
     Private Function ColumnType(i As Integer) As Type
         If _declared(i) IsNot Nothing Then Return Type.GetType("System." & _declared(i))
+        If _currencySums.Contains(i) Then Return GetType(Decimal)
         Dim found As Type = Nothing
         For Each row As Object() In _rows
             Dim v As Object = row(i)

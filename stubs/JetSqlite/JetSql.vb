@@ -5,12 +5,14 @@
 
 ''' <summary>
 ''' The result of translating one Jet statement: the SQLite text, the column each ? is compared
-''' with or inserted into (Nothing when unknown), the first table named, and table -> alias.
+''' with or inserted into (Nothing when unknown), for each result column the column it sums (if
+''' it is Sum(column)), the first table named, and table -> alias.
 ''' </summary>
 Public Class JetStatement
     Public Text As String
     Public TableName As String
     Public ParamColumns As New List(Of String)
+    Public SumColumns As New List(Of String)
     Public Aliases As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 End Class
 
@@ -171,6 +173,10 @@ Public Module JetSql
             If t(i).IsWord("into") OrElse t(i).IsWord("update") OrElse t(i).IsWord("from") OrElse t(i).IsWord("join") OrElse
                (t(i).IsSym(",") AndAlso result.Aliases.Count > 0 AndAlso InFromList(t, i)) Then
                 Dim n As Integer = NextIndex(t, i)
+                ' FROM ((a LEFT JOIN b ...: the first table of a nested join follows the parentheses.
+                While n < t.Count AndAlso t(n).IsSym("(") AndAlso Not t(i).IsWord("into")
+                    n = NextIndex(t, n)
+                End While
                 If IsName(t, n) Then
                     Dim table As String = TokenName(t(n))
                     If result.TableName Is Nothing Then result.TableName = table
@@ -231,6 +237,32 @@ Public Module JetSql
                     If t(i).Text = "&" Then t(i) = New Token(TokenKind.Symbol, "||")
             End Select
         Next
+
+        ' Which result columns sum a single column: Jet gives Sum of a Currency column as Currency.
+        Dim sel As Integer = NextIndex(t, -1)
+        If sel < t.Count AndAlso t(sel).IsWord("select") Then
+            Dim depth As Integer = 0
+            Dim sumColumn As String = Nothing
+            For i As Integer = sel + 1 To t.Count - 1
+                If t(i).IsSym("(") Then depth += 1
+                If t(i).IsSym(")") Then depth -= 1
+                If depth = 0 AndAlso (t(i).IsSym(",") OrElse t(i).IsWord("from")) Then
+                    result.SumColumns.Add(sumColumn)
+                    sumColumn = Nothing
+                    If t(i).IsWord("from") Then Exit For
+                End If
+                If t(i).IsWord("sum") Then
+                    ' Sum ( [table .] column )
+                    Dim j As Integer = NextIndex(t, NextIndex(t, i))
+                    Dim k As Integer = NextIndex(t, j)
+                    If k < t.Count AndAlso t(k).IsSym(".") Then
+                        j = NextIndex(t, k)
+                        k = NextIndex(t, j)
+                    End If
+                    If IsName(t, j) AndAlso k < t.Count AndAlso t(k).IsSym(")") Then sumColumn = TokenName(t(j))
+                End If
+            Next
+        End If
 
         ' Sum of whole numbers is a Double in Jet (SQLite would give an integer).
         For i As Integer = t.Count - 1 To 0 Step -1

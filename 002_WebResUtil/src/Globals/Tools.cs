@@ -90,7 +90,7 @@ namespace WebRes.Util.Globals
         {
             FileInfo fileinfo = new FileInfo(fileName);
 
-            string ftpUrl = "ftp://files.example/CID" + customerID.ToString() + "/WebRes/" + fileinfo.Name;
+            string ftpUrl = "ftp://" + GetHKLMRegistryValue(Constants.HKLM_Node, "FTPHost", "files.example") + "/CID" + customerID.ToString() + "/WebRes/" + fileinfo.Name;
 
             FtpWebRequest requestFTP = (FtpWebRequest)WebRequest.Create(ftpUrl);
             requestFTP.Credentials = new NetworkCredential("<FTP_USER>", "<FTP_PASSWORD>");

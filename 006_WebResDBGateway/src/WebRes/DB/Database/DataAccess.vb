@@ -85,8 +85,9 @@ Public Class DataAccess
 
 #Region "Public Methods"
 
-    Public Function GetReader(Statement As String) As DbDataReader
+    Public Function GetReader(Statement As String, Optional Params As DBParamList = Nothing) As DbDataReader
         Dim RetryCount As Integer
+        If Params IsNot Nothing Then AddParameters(Params)
         While True
             If _Command.Connection Is Nothing Then
                 _Command.Connection = _Connection
