@@ -357,11 +357,11 @@ Module ManagementTools
             Case "GuestsDueIn"
                 where = "WHERE checkin <= #" & Now.ToShortDateString & "# AND Maintenance = 0 AND status Is Null"
             Case "GuestsDueOut"
-                where = "SELECT a.resnum, a.groupname, a.checkout, a.checkIn , a.adults, a.children, a.pets, a.status, a.restype, a.siteNum, a.balance " &
+                where = "SELECT a.resnum, a.groupname, a.checkout, a.checkIn , a.adults, a.children, a.pets, a.status, a.restype, a.siteNum, a.balance, a.GuestID " &
                         "FROM ReservTBL a " &
                         "WHERE Maintenance = 0 And checkout <= #" & Now.ToShortDateString() & "# And (status = 'Checked In' or status Is Null) AND MasterResnum is null " &
                         "Union " &
-                        "SELECT  b.resnum, b.checkout, b.checkIn, b.adults, b.children, b.pets, b.status, b.restype, b.siteNum, b.balance " &
+                        "SELECT  b.resnum, b.groupname, b.checkout, b.checkIn, b.adults, b.children, b.pets, b.status, b.restype, b.siteNum, b.balance, b.GuestID " &
                         "FROM ReservTbl b INNER Join(SELECT MasterResnum, MAX(Checkout) As mCheckout " &
                         "FROM ReservTbl " &
                         "Group By MasterResnum) e ON b.MasterResnum = e.MasterResnum And b.checkout = e.mCheckout " &

@@ -909,7 +909,7 @@ Public Class Service1
         Dim result As DataTable
         Dim unavailData As String = "<?xml version=""1.0"" standalone=""yes""?><DocumentElement><CGRESPONSE>" &
             "<Status>Unavailable</Status>" &
-            "<AMOUNT>" & Format(0, "#.00") & "</AMOUNT>>" &
+            "<AMOUNT>" & Format(0, "#.00") & "</AMOUNT>" &
             "<RESNUM>" & onlineRes.ReservationNumber & "</RESNUM>" &
             "</CGRESPONSE></DocumentElement>"
         If Not onlineRes.GroupName = "N/A" And onlineRes.CheckOutDate = #12:00:00 AM# Then

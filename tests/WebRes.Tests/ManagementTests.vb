@@ -49,12 +49,16 @@ Public Class ManagementTests
     <Fact>
     Public Sub MgmtReservationsGivesAQuickListOrASearch()
         AddReservation(2, "A2", Today.AddDays(5), Today.AddDays(7))
+        AddReservation(3, "A1", Today.AddDays(-2), Today)
 
         Dim dueIn As String = Send("{""RequestType"":""MgmtReservations"",""ListType"":""GuestsDueIn""," & Auth & "}")
+        Dim dueOut As String = Send("{""RequestType"":""MgmtReservations"",""ListType"":""GuestsDueOut""," & Auth & "}")
         Dim found As String = Send("{""RequestType"":""MgmtReservations"",""LastName"":""O'H"",""SiteNum"":""A2"",""StartDate"":""" & Today.ToString("MM/dd/yyyy") & """," & Auth & "}")
 
         Assert.Contains("""ReservationNumber"":1,", dueIn)
         Assert.DoesNotContain("""ReservationNumber"":2,", dueIn)
+        Assert.Contains("""ReservationNumber"":3,", dueOut)
+        Assert.DoesNotContain("""ReservationNumber"":1,", dueOut)
         Assert.Contains("""ReservationNumber"":2,""CheckIn"":""" & Today.AddDays(5).ToString("yyyy-MM-dd") & """", found)
         Assert.Contains("""LastName"":""O\u0027Hara""", found)
         Assert.Equal(1, Count(found, """ReservationNumber"""))

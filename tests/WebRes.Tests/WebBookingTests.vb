@@ -41,6 +41,13 @@ Public Class WebBookingTests
         Return Send(Hold, site, checkOut, order, groupName, groupSites, 0, "None", byType, 0, "")
     End Function
 
+    ''' <summary>Rounds of the service's maintenance timer.</summary>
+    Private Sub Tick(times As Integer)
+        For i As Integer = 1 To times
+            GetType(Service1).GetMethod("SheppardTimer_Elapsed", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(service, {Nothing, Nothing})
+        Next
+    End Sub
+
     ''' <summary>The settings row (or site) where keyColumn is keyValue gets the column values.</summary>
     Private Shared Sub Setting(table As String, keyColumn As String, keyValue As Object, ParamArray pairs() As Object)
         Dim list As New DBParamList From {New ColumnNameValuePair(keyColumn, keyValue)}
@@ -91,10 +98,10 @@ Public Class WebBookingTests
         TestDatabase.Insert("HolidaysTbl", "HolID", 0, "Date", #6/11/2030#)
         Setting("SystemTbl", "CGName", "Campground", "HolidayMinStay", True, "HolidayMinStayLength", 3)
         Assert.Contains("<ErrorMsg>" & String.Format(Vocab.Validation.Reservation.HolidayMinimumStay, 3) & "</ErrorMsg>", Send(Search, "06/10/2030", "06/12/2030", "", "yes", "", "", "Any"))
-        Assert.Contains("<site>A1</site>", Send(Search, "06/10/2030", "06/13/2030", "", "yes", "", "", "Any"))
+        Assert.Contains("<site>A1</site>", Send(Search, "06/10/2030", "06/13/2030", "", "yes", "", "", "Any"))   ' 3 nights are enough
         ' The maintenance timer turns web reservations off when RTWebResEnabled is 0.
         Setting("WebResSetup", "DefDepositDays", 1, "RTWebResEnabled", 0)
-        GetType(Service1).GetMethod("SheppardTimer_Elapsed", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(service, {Nothing, Nothing})
+        Tick(1)
         Assert.Equal("Online reservations are currently not being accepted. Please contact us to make a reservation.", Send(Search, "06/10/2030", "06/13/2030", "", "yes", "", "", "Any"))
         Assert.Equal("", SendHold("A1"))
     End Sub
@@ -149,6 +156,8 @@ Public Class WebBookingTests
         Book(9, "A1", 5)
         Assert.Contains("<Status>HoldSuccessful</Status>", SendHold("RV", byType:=1))
         Assert.Equal("A2", Rows("Select SiteNum FROM ReservTbl WHERE GuestID = -1").Single()(0))
+        Book(20, "T1", 5)
+        Assert.Equal("<?xml version=""1.0"" standalone=""yes""?><DocumentElement><CGRESPONSE><Status>Unavailable</Status><AMOUNT>.00</AMOUNT><RESNUM>0</RESNUM></CGRESPONSE></DocumentElement>", SendHold("Tent", byType:=1))
     End Sub
 
     <Fact>
@@ -205,7 +214,7 @@ Public Class WebBookingTests
         Assert.Equal({"A2 -1", "A3 -2"}, Rows("Select SiteNum, GuestID FROM ReservTbl ORDER BY SiteNum").Select(Function(r) String.Join(" ", r.ItemArray)))
         Assert.Empty(Rows("Select * FROM CampChargesTbl WHERE ResNum = 1"))
         Assert.Contains("<STATUS>Release Failed, invalid or missing Web Order Number</STATUS><WONUM>0</WONUM>", Send("4mode=release&WONum="))
-        Assert.Contains("<STATUS>Release Failed", Send("4WONum=1057"))
+        Assert.Contains("<STATUS>Release Failed, invalid or missing Web Order Number</STATUS>", Send("4mode=release&WONum=x"))
     End Sub
 
     <Fact>
@@ -214,9 +223,7 @@ Public Class WebBookingTests
         Book(2, "A2", -1, webTransDate:=Now.AddMinutes(-5))
         Book(3, "A3", -3, 9, "Smith Reunion", Now.AddMinutes(-20))
         Book(4, "A4", -3, 9, "Smith Reunion", Now.AddMinutes(-5))
-        For i As Integer = 1 To 6
-            GetType(Service1).GetMethod("SheppardTimer_Elapsed", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(service, {Nothing, Nothing})
-        Next
+        Tick(6)
         Assert.Equal({"2 -1", "3 -2", "4 -3"}, Rows("Select ResNum, GuestID FROM ReservTbl ORDER BY ResNum").Select(Function(r) String.Join(" ", r.ItemArray)))
         Assert.True(IsDBNull(Rows("Select WebTransDate FROM ReservTbl WHERE ResNum = 3").Single()(0)))
     End Sub

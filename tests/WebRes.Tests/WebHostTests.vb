@@ -27,12 +27,12 @@ Public Class WebHostTests
         Tools.SetHKLMRegistryValue(Constants.HKLM_Node, "WebIP", "")
         Tools.SetHKLMRegistryValue(Constants.HKLM_Node, "LastBackup", Now.ToString) ' the nightly backup is done
         Utilities.systemSetup = SystemSetupManager.GetSystemSetup()
-        Utilities.OpsDataEnabled = False
         Utilities.GenerateNewEncryptionKey(True)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         host.Dispose()
+        Utilities.OpsDataEnabled = False
     End Sub
 
     ''' <summary>A timer tick; the 6th runs the web host exchange.</summary>
@@ -46,7 +46,10 @@ Public Class WebHostTests
     End Function
 
     <Fact>
-    Public Sub TestConnectTickSetsServiceTagAndUpdatesTheIP()
+    Public Sub TestConnectTickSetsServiceTagAndReportsTheIPAndTheCount()
+        TestDatabase.Insert("ReservTbl", "ResNum", 1, "GuestID", 5, "DateMade", Now.Date.AddDays(-2))
+        DatabaseManager.UpdateColumnIDIsNumeric("SystemTbl2", "CustID", 0, "PPRStartDate", Now.Date.AddDays(-3).ToString("MM/dd/yyyy"))
+        Utilities.systemSetup = SystemSetupManager.GetSystemSetup()
         Using service As New Service1
             Tick(service, True)
         End Using
@@ -54,6 +57,8 @@ Public Class WebHostTests
         Assert.Equal({"TestConnect"}, host.ReceivedAt("testconnectenc.php"))
         Assert.Equal({"clientid=0&ip=127.0.0.1"}, host.ReceivedAt("UpdateIP.php"))
         Assert.Equal("127.0.0.1", Tools.GetStoredIP())
+        Assert.Equal({"clientid=0&count=1&from=" & Now.AddDays(-3).ToString("yyyy-MM-dd") & "&to=" & Now.AddDays(-1).ToString("yyyy-MM-dd")}, host.ReceivedAt("ResCount.php"))
+        Assert.Equal(Now.Date, SystemSetupManager.GetSystemSetup().PPRLastCounted.Value)
     End Sub
 
     <Fact>

@@ -181,6 +181,7 @@ namespace WebRes.Util.Globals
             RegistryKey oReg;
             oReg = Registry.LocalMachine.OpenSubKey(keyValue, true);
             oReg.SetValue(subKey, value);
+            oReg.Close();
         }
 
         public static string ResTypeToString(ENUMS.ResType resType)
