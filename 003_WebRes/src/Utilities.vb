@@ -731,7 +731,7 @@ Public Module Utilities
     Private Function BuildReport(ByVal reportType As TorriNor.Reporting.ReportType, ByVal reservationNumber As Integer, ByVal showSiteNumber As Boolean, ByVal link As String) As String
         Dim report As New TorriNor.Reporting
         If Globals.Constants.isCIDInstall Then report.CID = CInt(Globals.Constants.CustomerID)
-        Return report.BuildHTMLReport(reportType, reservationNumber, showSiteNumber, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Reports", "report.html"), link)
+        Return report.BuildHTMLReport(reportType, reservationNumber, showSiteNumber, Path.Combine(Path.GetDirectoryName(GetType(Utilities).Assembly.Location), "Reports", "report.html"), link)
     End Function
 
     ''' <summary>
