@@ -40,12 +40,6 @@ Public Class GuestAppTests
                             "CheckOut", checkOut, "DateMade", Today.AddDays(-40), "Adults", 2, "Status", status, "Balance", balance)
     End Sub
 
-    Private Shared Function Send(json As String) As String
-        Using service As New Service1
-            Return Utilities.DecryptData(service.ProcessRequest(Utilities.EncryptData(json)))
-        End Using
-    End Function
-
     Private Const Card As String = """TransactionID"":""T2"",""CardType"":""vi"",""CardNum"":""XXXX1111"",""Token"":""9400000000001111"",""ExpDate"":""12/30"",""NameOnCard"":""Jane Sample"""
 
     <Fact>

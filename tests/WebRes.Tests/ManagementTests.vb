@@ -36,12 +36,6 @@ Public Class ManagementTests
         TestDatabase.Insert("ResNotesTbl", "ResNum", resNum, "Notes", "")
     End Sub
 
-    Private Shared Function Send(json As String) As String
-        Using service As New Service1
-            Return Utilities.DecryptData(service.ProcessRequest(Utilities.EncryptData(json)))
-        End Using
-    End Function
-
     Private Shared Function Count(text As String, part As String) As Integer
         Return (text.Length - text.Replace(part, "").Length) \ part.Length
     End Function

@@ -19,4 +19,13 @@ Public Module SampleData
         TestDatabase.Insert("RatePeriods", "RPID", 1, "Name", "Summer", "Start", #6/1/2030#, "End", #6/30/2030#, "ResType", "Campsite", "RateType", "Standard", "6thFree", False, "7thFree", False)
     End Sub
 
+    ''' <summary>
+    ''' A request as the web host sends it: encrypted, through Service1.ProcessRequest; the reply decrypted.
+    ''' </summary>
+    Public Function Send(request As String) As String
+        Using service As New Service1
+            Return Utilities.DecryptData(service.ProcessRequest(Utilities.EncryptData(request)))
+        End Using
+    End Function
+
 End Module
