@@ -516,22 +516,28 @@ Public Module Utilities
         End Try
     End Function
 
+    ''' <summary>
+    ''' Posts the body to the URL and returns the answer, trimmed.
+    ''' </summary>
+    Private Function PostBody(ByVal url As String, ByVal contentType As String, ByVal body As Byte()) As String
+        Dim request As HttpWebRequest = CType(WebRequest.Create(url), HttpWebRequest)
+        request.Method = "POST"
+        request.ContentType = contentType
+        request.Timeout = 30000
+        request.ContentLength = body.Length
+        Using stream As Stream = request.GetRequestStream()
+            stream.Write(body, 0, body.Length)
+        End Using
+        Using response As WebResponse = request.GetResponse()
+            Using reader As New StreamReader(response.GetResponseStream())
+                Return reader.ReadToEnd().Trim
+            End Using
+        End Using
+    End Function
+
     Public Function WebRequestPost(ByVal url As String, ByVal postData As String) As String
         Try
-            Dim request As HttpWebRequest = CType(WebRequest.Create(url), HttpWebRequest)
-            request.Method = "POST"
-            request.ContentType = "application/json"
-            request.Timeout = 30000
-            Dim bytes As Byte() = Encoding.UTF8.GetBytes(postData)
-            request.ContentLength = bytes.Length
-            Using stream As Stream = request.GetRequestStream()
-                stream.Write(bytes, 0, bytes.Length)
-            End Using
-            Using response As WebResponse = request.GetResponse()
-                Using reader As New StreamReader(response.GetResponseStream())
-                    Return reader.ReadToEnd().Trim
-                End Using
-            End Using
+            Return PostBody(url, "application/json", Encoding.UTF8.GetBytes(postData))
         Catch ex As Exception
             DebugLogging("WebRequestPost " & url & ": " & ex.Message)
             Return ""
@@ -552,19 +558,7 @@ Public Module Utilities
             BuildPostData(postBytes, "")
         End If
         Try
-            Dim request As HttpWebRequest = CType(WebRequest.Create(baseURL), HttpWebRequest)
-            request.Method = "POST"
-            request.ContentType = "application/x-www-form-urlencoded"
-            request.Timeout = 30000
-            request.ContentLength = postBytes.Length
-            Using stream As Stream = request.GetRequestStream()
-                stream.Write(postBytes, 0, postBytes.Length)
-            End Using
-            Using response As WebResponse = request.GetResponse()
-                Using reader As New StreamReader(response.GetResponseStream())
-                    Return reader.ReadToEnd().Trim
-                End Using
-            End Using
+            Return PostBody(baseURL, "application/x-www-form-urlencoded", postBytes)
         Catch ex As Exception
             DebugLogging("PostURLSource " & baseURL & ": " & ex.Message)
             Return ""
